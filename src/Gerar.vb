@@ -179,7 +179,7 @@ Public Class Gerar
             'Mark - Imagem Identificação (Barcode)
             Using Stream As New MemoryStream()
                 barcode128.Code = linha("Barcode")
-                Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                 bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                 linha("Imagem") = Stream.GetBuffer
             End Using
@@ -206,7 +206,7 @@ Public Class Gerar
                         ' (3). Example: 1, "1234", 345, 7, ("pt", "4705") and 1 give
                         ' "00123400345007705001".
                         barcode128.Code = Identificacao & Cliente_Destino & Area_Viaje & CP & Num_bulto
-                        Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                        Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
@@ -215,7 +215,7 @@ Public Class Gerar
                     'Mark - Transporta2
                     Using Stream As New MemoryStream()
                         barcode128.Code = linha("Barcode")
-                        Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                        Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
@@ -229,7 +229,7 @@ Public Class Gerar
                         'Code 39
                         Barcode39.Code = linha("Barcode")
 
-                        Dim bm As System.Drawing.Bitmap = Barcode39.CreateDrawingImage(Color.Black, Color.White)
+                        Dim bm = Barcode39.CreateDrawingImage(Color.Black, Color.White)
 
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
 
@@ -242,7 +242,7 @@ Public Class Gerar
                         linha("Tracking") = linha("Servico_Ext")
                         linha("Tracking") = linha("Servico_Ext") & "8684" & "0" & linha("CartaPorte")
 
-                        Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                        Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
 
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                         linha("Imagem_Servico") = Stream.GetBuffer
@@ -272,7 +272,7 @@ Public Class Gerar
                         ' "0" + "620" + "50031223400345" + "001". That is 29 characters.
                         barcode128.Code &= linha("Tracking")
                         barcode128.Code &= ID_Pacote
-                        Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                        Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
@@ -281,7 +281,7 @@ Public Class Gerar
                     Using Stream As New MemoryStream()
                         linha("Tracking") = linha("Barcode")
                         barcode128.Code = linha("Tracking")
-                        Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                        Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
 
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                         linha("Imagem_Servico") = Stream.GetBuffer
@@ -1049,7 +1049,7 @@ Public Class Gerar
             'Barcode Imagem
             Using Stream As New MemoryStream()
                 barcode128.Code = Packinglist
-                Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                 bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                 linha("Imagem") = Stream.GetBuffer
             End Using
@@ -1115,7 +1115,7 @@ Public Class Gerar
                 'Barcode Imagem
                 Using Stream As New MemoryStream()
                     barcode128.Code = t.BarCode
-                    Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                    Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                     bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                     linha("Imagem") = Stream.GetBuffer
                 End Using
@@ -1187,7 +1187,7 @@ Public Class Gerar
                 'Barcode Imagem
                 Using Stream As New MemoryStream()
                     barcode128.Code = t("CodigoBarras")
-                    Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                    Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                     bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                     linha("Imagem") = Stream.GetBuffer
                 End Using
@@ -1241,9 +1241,7 @@ Public Class Gerar
 
 
             Dim dt As DataTable = dados.Tables(0)
-            ' The column is added to the caller's DataSet without checking whether it exists. A
-            ' second call on the same DataSet throws a duplicate column error.
-            dt.Columns.Add(New DataColumn("Imagem", GetType(Byte())))
+            If Not dt.Columns.Contains("Imagem") Then dt.Columns.Add(New DataColumn("Imagem", GetType(Byte())))
 
             'Informação Barcode 128
             Dim barcode128 As New iTextSharp.text.pdf.Barcode128
@@ -1259,7 +1257,7 @@ Public Class Gerar
                 'Barcode Imagem
                 Using Stream As New MemoryStream()
                     barcode128.Code = t("Numero")
-                    Dim bm As System.Drawing.Bitmap = barcode128.CreateDrawingImage(Color.Black, Color.White)
+                    Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                     bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
                     t("Imagem") = Stream.GetBuffer
                 End Using

@@ -1,0 +1,25 @@
+Imports UglyToad.PdfPig
+
+''' <summary>Reads back the PDFs that the library returns.</summary>
+Module Leitura
+
+    Function Pdf(resultado As EtiquetaPDFReturn) As PdfDocument
+        Return PdfDocument.Open(Convert.FromBase64String(resultado.File))
+    End Function
+
+    ''' <summary>The text of every page, page after page.</summary>
+    Function Texto(resultado As EtiquetaPDFReturn) As String
+        Using doc = Pdf(resultado)
+            Return String.Join(vbLf, doc.GetPages.Select(Function(p) p.Text))
+        End Using
+    End Function
+
+    ''' <summary>The page count, and the first page's width and height in whole millimetres.</summary>
+    Function Paginas(resultado As EtiquetaPDFReturn) As (Paginas As Integer, Largura As Integer, Altura As Integer)
+        Using doc = Pdf(resultado)
+            Dim pagina = doc.GetPage(1)
+            Return (doc.NumberOfPages, CInt(pagina.Width * 25.4 / 72), CInt(pagina.Height * 25.4 / 72))
+        End Using
+    End Function
+
+End Module
