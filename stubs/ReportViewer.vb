@@ -113,7 +113,7 @@ Namespace Microsoft.Reporting.WinForms
         Private Function Template(name As String) As XElement
             Using stream = ResourceAssembly.GetManifestResourceStream(name)
                 If stream Is Nothing Then Throw New InvalidOperationException("The report definition for report '" & name & "' has not been specified.")
-                Return XElement.Load(stream)
+                Return XElement.Load(stream, LoadOptions.PreserveWhitespace)
             End Using
         End Function
 
@@ -138,14 +138,17 @@ Namespace Microsoft.Reporting.WinForms
             Next
         End Sub
 
-        ''' <summary>Each record gives every row of the Tablix body, each row at least its own height.</summary>
+        ''' <summary>
+        ''' Each record gives every row of the Tablix body, each row at least its own height; a record's
+        ''' rows are kept together on one page.
+        ''' </summary>
         Private Function Table(tablix As XElement, data As Object) As PdfPTable
             Dim ns = tablix.Name.Namespace
             Dim widths = tablix.Descendants(ns + "TablixColumn").Select(Function(c) Size(c.Element(ns + "Width").Value)).ToArray
-            Dim result As New PdfPTable(widths.Length) With {.WidthPercentage = 100}
-            result.SetWidths(widths)
+            Dim result As New PdfPTable(1) With {.WidthPercentage = 100}
             Dim records As IEnumerable = If(TypeOf data Is DataTable, CType(data, DataTable).Rows, data)
             For Each record In records
+                Dim recordTable As New PdfPTable(widths)
                 For Each row In tablix.Descendants(ns + "TablixRow")
                     For Each cell In row.Descendants(ns + "CellContents")
                         Dim pdfCell As New PdfPCell With {.MinimumHeight = Size(row.Element(ns + "Height").Value)}
@@ -153,9 +156,10 @@ Namespace Microsoft.Reporting.WinForms
                             Dim element = Content(item, record)
                             If element IsNot Nothing Then pdfCell.AddElement(element)
                         Next
-                        result.AddCell(pdfCell)
+                        recordTable.AddCell(pdfCell)
                     Next
                 Next
+                result.AddCell(New PdfPCell(recordTable))
             Next
             Return result
         End Function

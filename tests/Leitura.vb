@@ -7,11 +7,15 @@ Module Leitura
         Return PdfDocument.Open(Convert.FromBase64String(resultado.File))
     End Function
 
-    ''' <summary>The text of every page, page after page.</summary>
+    ''' <summary>The words of every page, page after page, one space between them.</summary>
     Function Texto(resultado As EtiquetaPDFReturn) As String
         Using doc = Pdf(resultado)
-            Return String.Join(vbLf, doc.GetPages.Select(Function(p) p.Text))
+            Return String.Join(" ", doc.GetPages.Select(AddressOf Texto))
         End Using
+    End Function
+
+    Function Texto(pagina As Content.Page) As String
+        Return String.Join(" ", pagina.GetWords.Select(Function(w) w.Text))
     End Function
 
     ''' <summary>The page count, and the first page's width and height in whole millimetres.</summary>

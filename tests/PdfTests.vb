@@ -9,8 +9,8 @@ Public Class PdfTests
         Assert.Equal("Junto", junto.Nome)
         Using doc = Pdf(junto)
             Assert.Equal(2, doc.NumberOfPages)
-            Assert.Contains("PRIMEIRA", doc.GetPage(1).Text)
-            Assert.Contains("SEGUNDA", doc.GetPage(2).Text)
+            Assert.Contains("PRIMEIRA", Texto(doc.GetPage(1)))
+            Assert.Contains("SEGUNDA", Texto(doc.GetPage(2)))
         End Using
     End Sub
 
