@@ -1,5 +1,3 @@
-Imports UglyToad.PdfPig
-
 Public Class EtiquetasTests
 
     <Fact>

@@ -1,5 +1,3 @@
-Imports UglyToad.PdfPig
-
 ''' <summary>Reads back the PDFs that the library returns.</summary>
 Module Leitura
 
