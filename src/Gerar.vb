@@ -181,6 +181,7 @@ Public Class Gerar
                 barcode128.Code = linha("Barcode")
                 Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                 bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                bm.Dispose()
                 linha("Imagem") = Stream.GetBuffer
             End Using
 
@@ -208,6 +209,7 @@ Public Class Gerar
                         barcode128.Code = Identificacao & Cliente_Destino & Area_Viaje & CP & Num_bulto
                         Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                        bm.Dispose()
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
 
@@ -217,6 +219,7 @@ Public Class Gerar
                         barcode128.Code = linha("Barcode")
                         Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                        bm.Dispose()
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
                 ' This carrier uses Code 39 instead of Code 128. The image includes a generated
@@ -232,6 +235,7 @@ Public Class Gerar
                         Dim bm = Barcode39.CreateDrawingImage(Color.Black, Color.White)
 
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                        bm.Dispose()
 
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
@@ -241,10 +245,12 @@ Public Class Gerar
                     Using Stream As New MemoryStream()
                         linha("Tracking") = linha("Servico_Ext")
                         linha("Tracking") = linha("Servico_Ext") & "8684" & "0" & linha("CartaPorte")
+                        barcode128.Code = linha("Tracking")
 
                         Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
 
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                        bm.Dispose()
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
                 Case "redur"
@@ -274,6 +280,7 @@ Public Class Gerar
                         barcode128.Code &= ID_Pacote
                         Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                        bm.Dispose()
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
                 Case "txt"
@@ -284,6 +291,7 @@ Public Class Gerar
                         Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
 
                         bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                        bm.Dispose()
                         linha("Imagem_Servico") = Stream.GetBuffer
                     End Using
 
@@ -449,7 +457,7 @@ Public Class Gerar
                 Next
             End If
 
-            Return Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Return Convert.ToBase64String(Bytes)
 
         End Using
 
@@ -780,7 +788,7 @@ Public Class Gerar
 
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A4
 
 
@@ -825,7 +833,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A4
                 Resultado.Landscape = False
 
@@ -873,7 +881,7 @@ Public Class Gerar
             'Mark - Render
             Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-            Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Resultado.File = Convert.ToBase64String(Bytes)
             Resultado.Format = FormatoEtiqueta.A4
             Resultado.Landscape = False
 
@@ -917,7 +925,7 @@ Public Class Gerar
             'Mark - Render
             Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-            Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Resultado.File = Convert.ToBase64String(Bytes)
             Resultado.Format = FormatoEtiqueta.A4
             Resultado.Landscape = False
 
@@ -960,7 +968,7 @@ Public Class Gerar
             'Mark - Render
             Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-            Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Resultado.File = Convert.ToBase64String(Bytes)
             Resultado.Format = FormatoEtiqueta.A4
             Resultado.Landscape = False
 
@@ -1005,7 +1013,7 @@ Public Class Gerar
             'Mark - Render
             Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-            Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Resultado.File = Convert.ToBase64String(Bytes)
             Resultado.Format = FormatoEtiqueta.A4
             Resultado.Landscape = False
 
@@ -1051,6 +1059,7 @@ Public Class Gerar
                 barcode128.Code = Packinglist
                 Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                 bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                bm.Dispose()
                 linha("Imagem") = Stream.GetBuffer
             End Using
 
@@ -1070,7 +1079,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
 
 
@@ -1117,6 +1126,7 @@ Public Class Gerar
                     barcode128.Code = t.BarCode
                     Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                     bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                    bm.Dispose()
                     linha("Imagem") = Stream.GetBuffer
                 End Using
 
@@ -1138,7 +1148,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
 
 
@@ -1189,6 +1199,7 @@ Public Class Gerar
                     barcode128.Code = t("CodigoBarras")
                     Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                     bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                    bm.Dispose()
                     linha("Imagem") = Stream.GetBuffer
                 End Using
 
@@ -1214,7 +1225,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
 
 
@@ -1259,6 +1270,7 @@ Public Class Gerar
                     barcode128.Code = t("Numero")
                     Dim bm = barcode128.CreateDrawingImage(Color.Black, Color.White)
                     bm.Save(Stream, System.Drawing.Imaging.ImageFormat.Png)
+                    bm.Dispose()
                     t("Imagem") = Stream.GetBuffer
                 End Using
 
@@ -1290,7 +1302,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
 
 
@@ -1345,7 +1357,7 @@ Public Class Gerar
 
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A4
 
 
@@ -1411,7 +1423,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A4
 
 
@@ -1502,7 +1514,7 @@ Public Class Gerar
                 'Mark - Render
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A4
 
 
@@ -1560,7 +1572,7 @@ Public Class Gerar
 
                 Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-                Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+                Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A4
 
             End Using
@@ -1603,7 +1615,7 @@ Public Class Gerar
 
         Dim Dados As Byte() = concatAndAddContent(ListaDeByteArrays)
 
-        Resultado.File = Convert.ToBase64String(Dados, 0, Dados.Length - 1)
+        Resultado.File = Convert.ToBase64String(Dados)
         Resultado.Format = Lista(0).Format
         Resultado.Landscape = Lista(0).Landscape
         Resultado.Nome = Nome
@@ -1666,7 +1678,7 @@ Public Class Gerar
 
             Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-            Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Resultado.File = Convert.ToBase64String(Bytes)
 
         End Using
 
@@ -1719,7 +1731,7 @@ Public Class Gerar
             'Mark - Render
             Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
-            Resultado.File = Convert.ToBase64String(Bytes, 0, Bytes.Length - 1)
+            Resultado.File = Convert.ToBase64String(Bytes)
             Resultado.Format = FormatoEtiqueta.A4
             Resultado.Landscape = False
 

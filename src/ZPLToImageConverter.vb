@@ -9,18 +9,19 @@ Public Class ZPLToImageConverter
         Dim labelHeight As Integer = 400 ' Altura da imagem
 
         Dim bitmap As New Bitmap(labelWidth, labelHeight)
-        Using g As Graphics = Graphics.FromImage(bitmap)
+        Using g As Graphics = Graphics.FromImage(bitmap), font As New Font("Arial", 12)
             ' A new Bitmap starts transparent, so without this fill the saved PNG would have a
             ' transparent background.
             g.FillRectangle(Brushes.White, 0, 0, labelWidth, labelHeight)
             ' The ZPL is drawn as raw text, not read as label commands, and anything past the
             ' 400x400 square is cut off.
-            g.DrawString(zpl, New Font("Arial", 12), Brushes.Black, New PointF(10, 10))
+            g.DrawString(zpl, font, Brushes.Black, New PointF(10, 10))
         End Using
 
         ' Convertendo para array de bytes
         Using ms As New MemoryStream()
             bitmap.Save(ms, ImageFormat.Png)
+            bitmap.Dispose()
             Return ms.ToArray()
         End Using
     End Function

@@ -50,12 +50,13 @@ Public Class EtiquetasTests
     Sub CriarBarCodesConstroiOsCodigosETrackingDasTransportadoras()
         Dim dados = CartaPorte(Nothing)
         dados.Rows.Clear()
-        For Each empresa In {"ochoa", Nothing, "redur", Nothing, "corre"}
+        For Each empresa In {"ochoa", Nothing, "redur", Nothing, "corre", Nothing}
             Dim linha = CartaPorte(empresa).Rows(0)
             dados.Rows.Add(linha.ItemArray)
         Next
         dados.Rows(1)("Barcode") = "00123400345007705001"
         dados.Rows(3)("Barcode") = "1" & "4705000" & "0" & "620" & "50031223400345" & "001"
+        dados.Rows(5)("Barcode") = "PQ868401234-345"
 
         Gerar.GerarEtiqueta(dados, FormatoEtiqueta.A6, False, 0, EtiquetaInformacao.Etiqueta)
 
@@ -67,6 +68,7 @@ Public Class EtiquetasTests
         Assert.Equal("50031223400345", dados.Rows(2)("Tracking"))
         Assert.Equal(dados.Rows(3)("Imagem"), dados.Rows(2)("Imagem_Servico"))
         Assert.Equal("PQ868401234-345", dados.Rows(4)("Tracking"))
+        Assert.Equal(dados.Rows(5)("Imagem"), dados.Rows(4)("Imagem_Servico"))
     End Sub
 
     <Theory>

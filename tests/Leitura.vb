@@ -1,8 +1,11 @@
 ''' <summary>Reads back the PDFs that the library returns.</summary>
 Module Leitura
 
+    ''' <summary>Opens a PDF that has come back whole: it ends with "%%EOF" and its line end.</summary>
     Function Pdf(resultado As EtiquetaPDFReturn) As PdfDocument
-        Return PdfDocument.Open(Convert.FromBase64String(resultado.File))
+        Dim bytes = Convert.FromBase64String(resultado.File)
+        Assert.EndsWith("%%EOF" & vbLf, Text.Encoding.ASCII.GetString(bytes))
+        Return PdfDocument.Open(bytes)
     End Function
 
     ''' <summary>The words of every page, page after page, one space between them.</summary>
