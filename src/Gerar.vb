@@ -697,8 +697,8 @@ Public Class Gerar
 
             Dim ListaCTTEXP As List(Of SessaoPicagemCartaPorte) = dados.Rows.Cast(Of Object).Where(Function(x) If(x("Empresa_Externa"), "").ToString.ToLower = "cttex").Select(Function(x) New SessaoPicagemCartaPorte With {.Serie = If(x("Serie") Is DBNull.Value, "", x("Serie")), .Carta_Porte = If(x("Carta_Porte") Is DBNull.Value, 0, x("Carta_Porte")), .Data = If(x("Data") Is DBNull.Value, Now, x("Data")), .Cliente = If(x("Nome_Cliente") Is DBNull.Value, "", x("Nome_Cliente")), .Destinatario = If(x("NomeDestinatario") Is DBNull.Value, "", x("NomeDestinatario")), .Destino = ((If(x("CodigoPostalDestinatario") Is DBNull.Value, "", x("CodigoPostalDestinatario")) & " " & If(x("CidadeDestinatario") Is DBNull.Value, "", x("CidadeDestinatario"))).ToString.TrimEnd), .TotalVolumes = If(x("Total_Pacotes") Is DBNull.Value, 0, x("Total_Pacotes")), .Servico = If(x("Servico") Is DBNull.Value, "", x("Servico")), .CartaPorteExt = If(x("Num_Carta_Porte_Ext") Is DBNull.Value, "", x("Num_Carta_Porte_Ext")), .Peso = If(x("Total_Kgs") Is DBNull.Value, 0, x("Total_Kgs")), .MoradaDestinatario = ((If(x("Morada1Destinatario") Is DBNull.Value, "", x("Morada1Destinatario")) & " " & If(x("Morada2Destinatario") Is DBNull.Value, "", x("Morada2Destinatario"))).ToString.TrimEnd), .PaisDestinatario = If(x("PaisDestinatario") Is DBNull.Value, "", x("PaisDestinatario")), .Observacoes = If(x("Pedido_Documento_Observacoes") Is DBNull.Value, "", x("Pedido_Documento_Observacoes")), .ContraReembolso = If(x("Valor") Is DBNull.Value, 0, x("Valor")), .ServicoExterno = If(x("ServicoExterno") Is DBNull.Value, "", x("ServicoExterno"))}).ToList
 
-            Dim uIsx As New SessaoPicagem
-            With uIsx
+            Dim umaSessao As New SessaoPicagem
+            With umaSessao
                 ' The session is the username followed by 12 digits down to the minute. Two
                 ' closings by the same user in the same minute get the same Sessao.
                 .Sessao = Cliente.Username & Now.ToString("yyyyMMddHHmm")
@@ -724,7 +724,7 @@ Public Class Gerar
 
             Dim DadosCliente As New clsMorada With {.Nome = Cliente.Nome, .Morada1 = Cliente.Morada, .CodigoPostal = Cliente.Codigo_Postal, .Cidade = Cliente.Localidade, .Telefone = Cliente.Telefone, .Email = Cliente.Email}
 
-            Lista.AddRange(GerarCTTFecho(uIsx, DadosCliente, Centro))
+            Lista.AddRange(GerarCTTFecho(umaSessao, DadosCliente, Centro))
 
             Dim TodasMenosCTTEX As Integer = 0
 
@@ -1333,10 +1333,10 @@ Public Class Gerar
 
                 ' Only waybills whose ServicoExternoEmpresa matches the session's Empresa,
                 ' ignoring case, are listed. A "casav" session lists the "casa" ones.
-                Dim C As String = umaSessao.Empresa.ToLower
-                If C.ToLower = "casav" Then C = "casa"
+                Dim Empresa As String = umaSessao.Empresa.ToLower
+                If Empresa = "casav" Then Empresa = "casa"
 
-                Dim ListaTemp As List(Of SessaoPicagemCartaPorte) = umaSessao.CartasPorte.Where(Function(x) x.ServicoExternoEmpresa.ToLower = C).ToList
+                Dim ListaTemp As List(Of SessaoPicagemCartaPorte) = umaSessao.CartasPorte.Where(Function(x) x.ServicoExternoEmpresa.ToLower = Empresa).ToList
 
                 Dim dsDados As ReportDataSource = Nothing
 
@@ -1451,8 +1451,8 @@ Public Class Gerar
             Sub(Servico)
 
                 'Aligeira dados
-                Dim uIsx As New SessaoPicagem
-                With uIsx
+                Dim SessaoServico As New SessaoPicagem
+                With SessaoServico
                     .Sessao = umaSessao.Sessao
                     .Operador = umaSessao.Operador
                     .Empresa = umaSessao.Empresa
@@ -1466,8 +1466,8 @@ Public Class Gerar
                 ' The totals cover only that service's waybills. For example, volumes 3 and 2 with
                 ' weights 1.5 and 2 give NVolumes 5 and PesoTotal 3.5, converted to text in the
                 ' current culture.
-                Resultado.Add(GerarGuiaColectora(uIsx.Sessao, uIsx.CartasPorte.Sum(Function(x) x.TotalVolumes), uIsx.CartasPorte.Sum(Function(x) x.Peso), "CTT_CLIENT_ID", "CTT_CONTRACT_ID", Origem, Destino))
-                Resultado.Add(GerarCertificadoAceitacao(uIsx, "CTT_CLIENT_ID", "CTT_CONTRACT_ID", Origem))
+                Resultado.Add(GerarGuiaColectora(SessaoServico.Sessao, SessaoServico.CartasPorte.Sum(Function(x) x.TotalVolumes), SessaoServico.CartasPorte.Sum(Function(x) x.Peso), "CTT_CLIENT_ID", "CTT_CONTRACT_ID", Origem, Destino))
+                Resultado.Add(GerarCertificadoAceitacao(SessaoServico, "CTT_CLIENT_ID", "CTT_CONTRACT_ID", Origem))
 
 
             End Sub)
