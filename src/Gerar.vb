@@ -1067,7 +1067,7 @@ Public Class Gerar
 
             Using Report As New Microsoft.Reporting.WinForms.ReportViewer
 
-                Dim Formato As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>4cm</PageHeight></DeviceInfo>"
+                Dim StringDeviceInfo As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>4cm</PageHeight></DeviceInfo>"
 
                 Report.LocalReport.ReportEmbeddedResource = "TransReports.EtiquetaEntradaCaixas.rdlc"
 
@@ -1077,7 +1077,7 @@ Public Class Gerar
 
 
                 'Mark - Render
-                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
+                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
                 Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
@@ -1136,7 +1136,7 @@ Public Class Gerar
 
             Using Report As New Microsoft.Reporting.WinForms.ReportViewer
 
-                Dim Formato As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>4cm</PageHeight></DeviceInfo>"
+                Dim StringDeviceInfo As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>4cm</PageHeight></DeviceInfo>"
 
                 Report.LocalReport.ReportEmbeddedResource = "TransReports.EtiquetaLogistica.rdlc"
 
@@ -1146,7 +1146,7 @@ Public Class Gerar
 
 
                 'Mark - Render
-                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
+                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
                 Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
@@ -1213,7 +1213,7 @@ Public Class Gerar
 
             Using Report As New Microsoft.Reporting.WinForms.ReportViewer
 
-                Dim Formato As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>4cm</PageHeight></DeviceInfo>"
+                Dim StringDeviceInfo As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>4cm</PageHeight></DeviceInfo>"
 
                 Report.LocalReport.ReportEmbeddedResource = "TransReports.EtiquetaLogisticaPackingList.rdlc"
 
@@ -1223,7 +1223,7 @@ Public Class Gerar
 
 
                 'Mark - Render
-                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
+                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
                 Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
@@ -1279,7 +1279,7 @@ Public Class Gerar
 
             Using Report As New Microsoft.Reporting.WinForms.ReportViewer
 
-                Dim Formato As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>15.24cm</PageHeight></DeviceInfo>"
+                Dim StringDeviceInfo As String = "<DeviceInfo> <OutputFormat>PDF</OutputFormat> <PageWidth>10.16cm</PageWidth> <PageHeight>15.24cm</PageHeight></DeviceInfo>"
 
                 ' Needs at least three tables, with a row in the third. A value of 2 in its first
                 ' cell selects the box layout.
@@ -1300,7 +1300,7 @@ Public Class Gerar
 
 
                 'Mark - Render
-                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", Formato)
+                Dim Bytes As Byte() = Report.LocalReport.Render("PDF", StringDeviceInfo)
 
                 Resultado.File = Convert.ToBase64String(Bytes)
                 Resultado.Format = FormatoEtiqueta.A6
