@@ -821,12 +821,7 @@ Public Class Gerar
 
                 Report.LocalReport.EnableExternalImages = True
 
-                Dim dsDados As ReportDataSource = Nothing
-
-
-                dsDados = New ReportDataSource("Carta_porte", dados)
-
-
+                Dim dsDados As New ReportDataSource("Carta_porte", dados)
                 Report.LocalReport.DataSources.Add(dsDados)
                 Report.LocalReport.Refresh()
 
@@ -869,12 +864,7 @@ Public Class Gerar
 
             Report.LocalReport.EnableExternalImages = True
 
-            Dim dsDados As ReportDataSource = Nothing
-
-
-            dsDados = New ReportDataSource("dsRecolhas", Recolhas)
-
-
+            Dim dsDados As New ReportDataSource("dsRecolhas", Recolhas)
             Report.LocalReport.DataSources.Add(dsDados)
             Report.LocalReport.Refresh()
 
@@ -913,12 +903,7 @@ Public Class Gerar
 
             Report.LocalReport.EnableExternalImages = True
 
-            Dim dsDados As ReportDataSource = Nothing
-
-
-            dsDados = New ReportDataSource("Entregas_COD", ListaEntregasCOD)
-
-
+            Dim dsDados As New ReportDataSource("Entregas_COD", ListaEntregasCOD)
             Report.LocalReport.DataSources.Add(dsDados)
             Report.LocalReport.Refresh()
 
@@ -956,12 +941,7 @@ Public Class Gerar
 
             Report.LocalReport.EnableExternalImages = True
 
-            Dim dsDados As ReportDataSource = Nothing
-
-
-            dsDados = New ReportDataSource("Entregas_COD_Todos", ListaEntregasCODTodos)
-
-
+            Dim dsDados As New ReportDataSource("Entregas_COD_Todos", ListaEntregasCODTodos)
             Report.LocalReport.DataSources.Add(dsDados)
             Report.LocalReport.Refresh()
 
@@ -1001,12 +981,7 @@ Public Class Gerar
 
             Report.LocalReport.EnableExternalImages = True
 
-            Dim dsDados As ReportDataSource = Nothing
-
-
-            dsDados = New ReportDataSource("dsDados", Recolhas)
-
-
+            Dim dsDados As New ReportDataSource("dsDados", Recolhas)
             Report.LocalReport.DataSources.Add(dsDados)
             Report.LocalReport.Refresh()
 
@@ -1338,11 +1313,7 @@ Public Class Gerar
 
                 Dim ListaTemp As List(Of SessaoPicagemCartaPorte) = umaSessao.CartasPorte.Where(Function(x) x.ServicoExternoEmpresa.ToLower = Empresa).ToList
 
-                Dim dsDados As ReportDataSource = Nothing
-
-                dsDados = New ReportDataSource("dsCP_Pacotes_Cartas_Porte", ListaTemp)
-
-
+                Dim dsDados As New ReportDataSource("dsCP_Pacotes_Cartas_Porte", ListaTemp)
                 Report.LocalReport.DataSources.Add(dsDados)
 
                 'Adiciona Parametros
@@ -1544,10 +1515,7 @@ Public Class Gerar
 
                 Report.LocalReport.EnableExternalImages = True
 
-                Dim dsDados As ReportDataSource = Nothing
-
-                dsDados = New ReportDataSource("dsCP_Pacotes_Cartas_Porte", umaSessao.CartasPorte)
-
+                Dim dsDados As New ReportDataSource("dsCP_Pacotes_Cartas_Porte", umaSessao.CartasPorte)
                 Report.LocalReport.DataSources.Add(dsDados)
 
                 'Parameters
