@@ -133,15 +133,6 @@ Public Class Gerar
             .N = 5.0F
         End With
 
-        Dim barcode128_A7 As New iTextSharp.text.pdf.Barcode128
-        With barcode128
-            .Extended = True
-            .Size = 25
-            .Baseline = .Size
-            .BarHeight = .Size * 2.5
-            .N = 5.0F
-        End With
-
         Dim Barcode39 As New Barcode39
         With Barcode39
             .Extended = True
@@ -243,7 +234,6 @@ Public Class Gerar
                 Case "corre"
                     'Mark - Correos
                     Using Stream As New MemoryStream()
-                        linha("Tracking") = linha("Servico_Ext")
                         linha("Tracking") = linha("Servico_Ext") & "8684" & "0" & linha("CartaPorte")
                         barcode128.Code = linha("Tracking")
 
